@@ -71,8 +71,7 @@ Public Class FolderAndLogTests
         Assert.Single(old)
         Assert.Matches("fvreclog\.old\.\d{12}\.txt$", old(0))
         Assert.Equal(5000001, New FileInfo(old(0)).Length)
-        Assert.EndsWith(" # after rotation" & vbCrLf, ReadLog())
-        Assert.Single(File.ReadAllLines(logFile))
+        Assert.Matches("^\d{4}-[^\n]* # after rotation\r\n$", ReadLog())
     End Sub
 
 End Class
