@@ -46,16 +46,17 @@ int CreateDirectoryA(const char *path, void *security)
    under CSIDL_FLAG_CREATE (0x8000). */
 int SHGetFolderPathA(void *hwnd, int csidl, void *token, int flags, char *path)
 {
-    const char *xdg = getenv((csidl & 0xFF) == 0x1A ? "XDG_CONFIG_HOME" : "XDG_DATA_HOME");
+    int roaming = (csidl & 0xFF) == 0x1A;
+    const char *xdg = getenv(roaming ? "XDG_CONFIG_HOME" : "XDG_DATA_HOME");
     const char *home = getenv("HOME");
     int n;
 
-    if ((csidl & 0xFF) != 0x1A && (csidl & 0xFF) != 0x1C)
+    if (!roaming && (csidl & 0xFF) != 0x1C)
         return E_INVALIDARG;
     if (xdg && *xdg)
         n = snprintf(path, MAX_PATH, "%s", xdg);
     else if (home && *home)
-        n = snprintf(path, MAX_PATH, "%s/%s", home, (csidl & 0xFF) == 0x1A ? ".config" : ".local/share");
+        n = snprintf(path, MAX_PATH, "%s/%s", home, roaming ? ".config" : ".local/share");
     else
         return E_FAIL;
     if (n >= MAX_PATH)
