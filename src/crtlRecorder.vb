@@ -252,8 +252,8 @@ Public Module crtlRecorder
 
     ''' <summary>
     ''' Returns the capturer's result from StartFVRecorder2, so a failure of the native indicator
-    ''' alone is logged but does not make the function fail. Returns -1 when the directory checks
-    ''' fail or an exception occurs.
+    ''' alone is logged but does not make the function fail. When the capturer fails to start, the
+    ''' indicator is stopped again. Returns -1 when the directory checks fail or an exception occurs.
     ''' </summary>
     Public Function FVRecStart(ByVal fileName As String) As Integer
 
@@ -318,6 +318,7 @@ Public Module crtlRecorder
             ret = StartFVRecorder2(FVRECLog, FVRecFileName, FVRECFramerate, FVRECBitrate, FVRECCompress, FVRECVideoCodec, FVRECAudioCodec, FVRECAudioCodecFormat, FVRECAudioDevice)
             If (ret <> 0) Then
                 DebugPrint("FVRecStart 録画の開始に失敗しました2 エラー:" & ret)
+                StopFVRecorder()
             Else
                 DebugPrint("FVRecStart 録画の開始に成功しました2  :" & ret)
             End If
@@ -659,8 +660,8 @@ Public Module crtlRecorder
         ' c_null is never assigned, so it is IntPtr.Zero: no owner window and no access token.
         ret = WinDll.SHGetFolderPathA(c_null, CSIDL_APPDATA Or CSIDL_FLAG_CREATE, c_null, 0, c_dirAppData)
         If (ret <> 0) Then
-            ret = -1
             ErrorPrint("SHGetFolderPathA ERROR:" & ret)
+            ret = -1
         Else
             ' Each step copies the previous buffer and appends in place, so each level has its own
             ' buffer. StringToByte supplies the null terminator that PathAppendA expects.
@@ -697,8 +698,8 @@ Public Module crtlRecorder
 
         ret = WinDll.SHGetFolderPathA(c_null, CSIDL_LOCAL_APPDATA Or CSIDL_FLAG_CREATE, c_null, 0, c_dirAppData)
         If (ret <> 0) Then
-            ret = -1
             ErrorPrint("SHGetFolderPathA ERROR:" & ret)
+            ret = -1
         Else
             c_dirAppData.CopyTo(c_dirTalberel, 0)
             WinDll.PathAppendA(c_dirTalberel, StringToByte("TALBEREL"))

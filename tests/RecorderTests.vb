@@ -82,6 +82,7 @@ Public Class RecorderTests
         Configure(audioCodec:="No Such Codec")
         Assert.Equal(-1, FVRecStart("meet1"))
         Assert.Contains("オーディオコーデック指定できませんでした No Such Codec", ReadLog())
+        Assert.Equal(-1, StopFVRecorder())
         FVRecStop()
 
         Configure(audioFormat:="99 kbps, 16 kHz, mono")
