@@ -27,15 +27,8 @@ Public Class HelperTests
     End Sub
 
     <Fact>
-    Public Sub ConversionsGiveTheValuesTheirCommentsGive()
-        Assert.Equal("AB", ByteToString(New Byte() {&H41, &H42, 0, &H43}))
-        Assert.Equal(New Byte() {108, 111, 103, 0}, StringToByte("log"))
+    Public Sub FvIntReadsTheLeadingNumberRoundsAndGivesZeroForEmptyNonNumericOrTooLargeText()
         Assert.Equal(12, fvInt("12abc"))
-        Assert.Equal("/a/log/", AppendPath("/a", "log"))
-    End Sub
-
-    <Fact>
-    Public Sub FvIntGivesZeroForEmptyNonNumericOrTooLargeTextAndRounds()
         Assert.Equal(0, fvInt(Nothing))
         Assert.Equal(0, fvInt(""))
         Assert.Equal(0, fvInt("abc"))
@@ -45,6 +38,7 @@ Public Class HelperTests
 
     <Fact>
     Public Sub AppendPathAddsOneSeparatorBetweenAndOneAtTheEnd()
+        Assert.Equal("/a/log/", AppendPath("/a", "log"))
         Assert.Equal("/a/log/", AppendPath("/a/", "log"))
         Assert.Equal("/a/log/", AppendPath("/a", "/log"))
         Assert.Equal("/a/log/", AppendPath(" /a ", "log/"))
@@ -52,8 +46,10 @@ Public Class HelperTests
 
     <Fact>
     Public Sub ByteStringsStopAtTheZeroByteOrTheEnd()
+        Assert.Equal("AB", ByteToString(New Byte() {&H41, &H42, 0, &H43}))
         Assert.Equal("ABC", ByteToString(New Byte() {&H41, &H42, &H43}))
         Assert.Equal("", ByteToString(New Byte() {0, &H41}))
+        Assert.Equal(New Byte() {108, 111, 103, 0}, StringToByte("log"))
         Assert.Equal(New Byte() {0}, StringToByte(""))
     End Sub
 
