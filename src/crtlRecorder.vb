@@ -264,9 +264,6 @@ Public Module crtlRecorder
 
             FVRecFileName = fileName
 
-            Dim dinfo As System.IO.DirectoryInfo = Nothing
-            Dim finfo As System.IO.FileInfo = Nothing
-
             Dim di As System.IO.DirectoryInfo = Nothing
             Try
                 di = My.Computer.FileSystem.GetDirectoryInfo(FVRECDir)
@@ -838,8 +835,6 @@ Public Module crtlRecorder
     Public Function ByteToString(ByRef data As Byte()) As String
 
         Dim i As Integer
-        Dim iTerm As Integer
-        Dim ret As String
 
         Try
             For i = 0 To data.Length - 1
@@ -847,9 +842,7 @@ Public Module crtlRecorder
                     Exit For
                 End If
             Next
-            iTerm = i
-            ret = System.Text.Encoding.Default.GetString(data, 0, iTerm)
-            ByteToString = ret
+            ByteToString = System.Text.Encoding.Default.GetString(data, 0, i)
         Catch ex As System.Exception
             ErrorPrint("ByteToString 例外発生:", ex)
             ByteToString = ""
@@ -923,8 +916,6 @@ Public Module crtlRecorder
     ''' </summary>
     Public Function FVReadFileAsNameValueCollection(ByVal fileName As String, Optional ByVal delim As String = "=") As System.Collections.Specialized.NameValueCollection
 
-        Dim ret As System.Collections.Specialized.NameValueCollection = Nothing
-
         Dim buf As String
         Dim lines() As String
         Dim i As Integer
@@ -951,9 +942,7 @@ Public Module crtlRecorder
 
         Next
 
-        ret = result
-
-        Return ret
+        Return result
 
     End Function
 
