@@ -80,7 +80,7 @@ Public Module crtlRecorder
     'ログファイルの最大サイズ
     Private LogMaxSize As Integer = 5000000
     '排他用
-    Private swlock As New Object
+    Private logLock As New Object
 
     ''' <summary>
     ''' GetDeviceCaps index for the physical desktop height in pixels.
@@ -273,14 +273,14 @@ Public Module crtlRecorder
                 Exit Function
             End Try
 
-            Dim stts As System.IO.FileAttributes = di.Attributes
+            Dim attributes As System.IO.FileAttributes = di.Attributes
             ' The output path must be a directory and must not have the read-only attribute set.
-            If (stts And System.IO.FileAttributes.Directory) <> System.IO.FileAttributes.Directory Then
+            If (attributes And System.IO.FileAttributes.Directory) <> System.IO.FileAttributes.Directory Then
                 DebugPrint("FVRecStart 指定されたパスはディレクトリではありません。")
                 Exit Function
             End If
 
-            If (stts And System.IO.FileAttributes.ReadOnly) = System.IO.FileAttributes.ReadOnly Then
+            If (attributes And System.IO.FileAttributes.ReadOnly) = System.IO.FileAttributes.ReadOnly Then
                 DebugPrint("FVRecStart 指定されたパスは書込み禁止です。")
                 Exit Function
             End If
@@ -776,7 +776,7 @@ Public Module crtlRecorder
 
     ''' <summary>
     ''' Returns at once unless debugging is on or output is forced. Otherwise it rotates and appends
-    ''' under swlock, so concurrent callers never interleave a write and a rename.
+    ''' under logLock, so concurrent callers never interleave a write and a rename.
     ''' </summary>
     Public Sub DebugPrint(ByVal message As String, Optional ByVal forceOut As Boolean = False)
 
@@ -786,7 +786,7 @@ Public Module crtlRecorder
         End If
 
         '排他ロック
-        SyncLock swlock
+        SyncLock logLock
 
             Dim fName As String = "fvreclog"
             Dim lFile As String = LogDir + fName + ".txt"
@@ -794,7 +794,7 @@ Public Module crtlRecorder
 
             Dim lTime As String = Format(Now, "yyyy-MM-dd HH:mm:ss.fff")
             Dim enc As System.Text.Encoding
-            Dim strByte As String
+            Dim logLine As String
 
             'ログファイルサイズオーバーチェック
             Try
@@ -815,11 +815,11 @@ Public Module crtlRecorder
             ' Code page 932 matches the encoding FVReadFileAsString uses when reading.
             enc = System.Text.Encoding.GetEncoding(932)
 
-            strByte = lTime + " # " + message + vbCrLf
+            logLine = lTime + " # " + message + vbCrLf
 
             ' Write failures are swallowed, so logging never throws to its callers.
             Try
-                IO.File.AppendAllText(lFile, strByte, enc)
+                IO.File.AppendAllText(lFile, logLine, enc)
             Catch ex As System.Exception
                 'ログ書き込みエラー
             End Try
@@ -927,16 +927,16 @@ Public Module crtlRecorder
         buf = Replace(buf, Chr(13), "")
         lines = Split(buf, Chr(10))
 
-        Dim wk() As String
+        Dim keyValue() As String
         For i = 0 To lines.Length - 1 Step +1
             lines(i) = Trim(lines(i))
 
-            wk = Split(lines(i), delim, 2)
-            If (wk.Length > 1) Then
-                result.Item(wk(0)) = wk(1)
+            keyValue = Split(lines(i), delim, 2)
+            If (keyValue.Length > 1) Then
+                result.Item(keyValue(0)) = keyValue(1)
             Else
-                If (wk(0) <> "") Then
-                    result.Item(wk(0)) = ""
+                If (keyValue(0) <> "") Then
+                    result.Item(keyValue(0)) = ""
                 End If
             End If
 
