@@ -294,9 +294,8 @@ Public Module crtlRecorder
             End If
             DebugPrint("FVRecStart 録画ファイルの作成を開始します。ファイル名: " + FVRecFileName + "  フレームレート: " + FVRECFramerate.ToString + " Frame/秒  ビットレート: " + FVRECBitrate.ToString + " Kbps")
 
-            Dim fname As System.IO.FileInfo = Nothing
             Try
-                fname = My.Computer.FileSystem.GetFileInfo(FVRecFileName)
+                My.Computer.FileSystem.GetFileInfo(FVRecFileName)
             Catch
                 DebugPrint("FVRecStart 指定されたファイル名は既に存在します。上書きします。")
             End Try
@@ -928,7 +927,7 @@ Public Module crtlRecorder
         lines = Split(buf, Chr(10))
 
         Dim keyValue() As String
-        For i = 0 To lines.Length - 1 Step +1
+        For i = 0 To lines.Length - 1
             lines(i) = Trim(lines(i))
 
             keyValue = Split(lines(i), delim, 2)
